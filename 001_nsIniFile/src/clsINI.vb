@@ -363,8 +363,9 @@ Public Class clsINI
         Dim P_TIM As Double
 
         ' Stored as whole seconds since the OLE Automation epoch: 1.5 days gives 129600, and Fix
-        ' drops fractions of a second.
-        P_TIM = TIM.ToOADate * 86400.0!
+        ' drops fractions of a second. Rounding to milliseconds first keeps float error in the
+        ' product from dropping a whole second.
+        P_TIM = Math.Round(TIM.ToOADate * 86400.0!, 3)
         P_VAL = Fix(P_TIM).ToString
         SetDateTime = SetString(KeyString, P_VAL)
 
