@@ -6,7 +6,7 @@ Imports Xunit
 Public Class clsINITests
 
     ' Writes the text to a new file in the temp folder and opens it with clsINI.
-    Private Shared Function OpenIni(ByVal text As String) As clsINI
+    Friend Shared Function OpenIni(ByVal text As String) As clsINI
         Dim file As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".ini")
         System.IO.File.WriteAllText(file, text)
         Dim ini As New clsINI()
@@ -143,10 +143,7 @@ Public Class FormPositionTests
 
     <Fact>
     Public Sub SavesAndRestoresAFormsPositionAndSize()
-        Dim file As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".ini")
-        System.IO.File.WriteAllText(file, "")
-        Dim ini As New clsINI()
-        ini.FileName = file
+        Dim ini As clsINI = clsINITests.OpenIni("")
 
         Using saved As New Form()
             saved.Name = "MainForm"
@@ -166,10 +163,7 @@ Public Class FormPositionTests
 
     <Fact>
     Public Sub StoredMaximizedStateIsAppliedAlone()
-        Dim file As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".ini")
-        System.IO.File.WriteAllText(file, "[MAINFORM]" & vbLf & "WindowState = Maximized" & vbLf & "Top = 123" & vbLf)
-        Dim ini As New clsINI()
-        ini.FileName = file
+        Dim ini As clsINI = clsINITests.OpenIni("[MAINFORM]" & vbLf & "WindowState = Maximized" & vbLf & "Top = 123" & vbLf)
 
         Using frm As New Form()
             frm.Name = "MainForm"
