@@ -51,6 +51,11 @@ Public Class clsINI
             Dim ST As Boolean
             Dim SRC() As String
 
+            ' A missing, empty or key-less file leaves no entries, so none of the previous file's
+            ' entries are saved into it.
+            ReDim INI_DATA(-1)
+            KEY_COUNT = 0
+
             If My.Computer.FileSystem.FileExists(Value) Then
                 INI_PATH = Path.GetDirectoryName(Value).TrimEnd("\"c) & "\"
                 ' A bare file name makes the path just "\", so the application folder is used
@@ -73,7 +78,7 @@ Public Class clsINI
                 ' Encoding.Default is the system ANSI code page, the same encoding SaveText writes
                 ' with.
                 SRC = System.IO.File.ReadAllLines(INI_FULL, System.Text.Encoding.Default)
-                ' An empty file leaves the current entries and key count unchanged.
+                ' An empty file leaves no entries.
                 If SRC.Length > 0 Then
                     IsInited = IniParser(SRC, INI_DATA)
                     KEY_COUNT = INI_DATA.Length
@@ -335,7 +340,8 @@ Public Class clsINI
     Public Function SetValue(ByVal KeyString As String, _
                                ByVal num As Double) As Boolean
 
-        SetValue = SetString(KeyString, (num.ToString))
+        ' Written with a "." decimal point in every culture, the form that Val reads back.
+        SetValue = SetString(KeyString, (num.ToString(Globalization.CultureInfo.InvariantCulture)))
 
     End Function
     Public Function SetValue(ByVal KeyString As String, _
@@ -411,10 +417,10 @@ Public Class clsINI
         Try
             For CNT = 0 To MAX_CNT
 
-                ' Any line containing "[" counts as a section header, even if it also holds "=";
+                ' A line that starts with "[" is a section header, so a value may hold "[";
                 ' lines with neither are skipped, so blank and comment lines are lost on the next
                 ' save.
-                If InStr(SRC(CNT), "[") > 0 Then
+                If InStr(SRC(CNT).Trim, "[") = 1 Then
                     ' see '[hoge]
                     Keystring = SRC(CNT).Trim("[]".ToCharArray).Trim
                 ElseIf InStr(SRC(CNT), "=") > 0 Then

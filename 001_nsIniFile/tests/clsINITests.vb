@@ -50,6 +50,7 @@ Public Class clsINITests
         Assert.True(ini.SetValue("A.i", -7))
         Assert.True(ini.SetValue("A.b", True))
         Assert.True(ini.SetDateTime("A.t", stamp))
+        Assert.True(ini.SetString("A.list", "[x] [y]"))
 
         Dim reread As New clsINI()
         reread.FileName = FullPath(ini)
@@ -59,6 +60,17 @@ Public Class clsINITests
         Assert.Equal(-7.0, reread.GetValue("A.i"))
         Assert.True(reread.GetBoolean("A.b"))
         Assert.Equal(stamp, reread.GetDateTime("A.t"))
+        Assert.Equal("[x] [y]", reread.GetString("A.list"))
+
+        ' A comma-decimal culture writes and reads the same number.
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.True(reread.SetValue("A.d", 0.25))
+            Assert.Equal(0.25, reread.GetValue("A.d"))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>

@@ -350,15 +350,15 @@ namespace nsCapture
                 }
             }
             // Stretches the used range [xmi, xmx] onto 0..255. For 50..200, fp = 1.7, and 200 maps
-            // to 150 * 1.7 = 255.
-            float fp = (float)255 / (float)(xmx - xmi);
+            // to 150 * 1.7 = 255. A single level has no range, keeps factor 1 and is left unchanged.
+            float fp = (xmx > xmi) ? (float)255 / (float)(xmx - xmi) : 1;
             float fp2 = fp * (xmx - xmi);
             // Shrinks fp if float rounding pushes the top of the range past 255.
             if (fp2 > 255)
             {
                 fp = fp / (fp2 / 255);
             }
-            // Skips the pass when the factor is 1, meaning the range is already 0..255.
+            // Skips the pass when the factor is 1: the range is already 0..255, or a single level.
             if ((int)(fp * 10000) != 10000)
             {
                 for (xh = 0; xh < siz.Height; xh++)
@@ -410,7 +410,8 @@ namespace nsCapture
                     break;
                 }
             }
-            float fp = (float)255 / (float)(xmx - xmi);
+            // A single level keeps factor 1, so the copy below returns it unchanged.
+            float fp = (xmx > xmi) ? (float)255 / (float)(xmx - xmi) : 1;
             float fp2 = fp * (xmx - xmi);
             if (fp2 > 255)
             {
@@ -458,8 +459,9 @@ namespace nsCapture
             byte[,] xg = new byte[BMP.Height, BMP.Width];
             byte[,] xb = new byte[BMP.Height, BMP.Width];
             xg = GrayScaleB(x8a, BMP.Size);
-            // The first frame only becomes the baseline and is returned unchanged.
-            if (mGRY == null)
+            // The first frame, or one of another size than the baseline, only becomes the baseline
+            // and is returned unchanged.
+            if (mGRY == null || mGRY.GetLength(0) != BMP.Height || mGRY.GetLength(1) != BMP.Width)
             {
                 mGRY = new byte[BMP.Height, BMP.Width];
                 mGRY = GrayScaleB(x8a, BMP.Size);

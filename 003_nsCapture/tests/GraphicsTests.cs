@@ -46,6 +46,11 @@ public class GraphicsTests
 
         byte[,] stretched = graphics.BrightnessB(new byte[,] { { 50, 110, 200 } }, new Size(3, 1));
         Assert.Equal(new byte[,] { { 0, 102, 255 } }, stretched);
+
+        // A single level has no range to stretch and is left as it is.
+        Bitmap flat = graphics.Brightness(Row(Gray(90), Gray(90)));
+        Assert.Equal(Gray(90).ToArgb(), flat.GetPixel(1, 0).ToArgb());
+        Assert.Equal(new byte[,] { { 90, 90 } }, graphics.BrightnessB(new byte[,] { { 90, 90 } }, new Size(2, 1)));
     }
 
     [Fact]
