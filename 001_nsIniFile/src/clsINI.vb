@@ -48,7 +48,6 @@ Public Class clsINI
         Set(ByVal Value As String)
 
             Dim INI_FULL As String
-            Dim ST As Boolean
             Dim SRC() As String
 
             ' A missing, empty or key-less file leaves no entries, so none of the previous file's
@@ -84,7 +83,6 @@ Public Class clsINI
                     KEY_COUNT = INI_DATA.Length
                 Else
                     ' なにもしない
-                    ST = False
                 End If
             Else
                 ' The empty file is created here so that later saves, which only rewrite existing
@@ -117,7 +115,7 @@ Public Class clsINI
     Public Function SetFormPos(ByRef FRM As System.Windows.Forms.Form) As Boolean
         Dim KeyGrp As String
         Dim Key As String
-        Dim Vvalue As String
+        Dim KeyValue As String
 
         SetFormPos = True
 
@@ -131,23 +129,23 @@ Public Class clsINI
 
         ' KeyString = FormName.Height
         Key = KeyGrp & ".Height"
-        Vvalue = FRM.Height.ToString
-        SetFormPos = SetFormPos And SetString(Key, Vvalue)
+        KeyValue = FRM.Height.ToString
+        SetFormPos = SetFormPos And SetString(Key, KeyValue)
 
         ' KeyString = FormName.Width
         Key = KeyGrp & ".Width"
-        Vvalue = FRM.Width.ToString
-        SetFormPos = SetFormPos And SetString(Key, Vvalue)
+        KeyValue = FRM.Width.ToString
+        SetFormPos = SetFormPos And SetString(Key, KeyValue)
 
         ' KeyString = FormName.Left
         Key = KeyGrp & ".Left"
-        Vvalue = FRM.Left.ToString
-        SetFormPos = SetFormPos And SetString(Key, Vvalue)
+        KeyValue = FRM.Left.ToString
+        SetFormPos = SetFormPos And SetString(Key, KeyValue)
 
         ' KeyString = FormName.Top
         Key = KeyGrp & ".Top"
-        Vvalue = FRM.Top.ToString
-        SetFormPos = SetFormPos And SetString(Key, Vvalue)
+        KeyValue = FRM.Top.ToString
+        SetFormPos = SetFormPos And SetString(Key, KeyValue)
 
         Return SetFormPos
     End Function
@@ -252,7 +250,7 @@ Public Class clsINI
         Dim P_VAL As String
 
         ' 0 when the key is missing or not numeric.
-        GetValue = 0.0! ' LEADING CODE
+        GetValue = 0.0
         P_VAL = GetString(KeyString)
 
         If IsNumeric(P_VAL) Then
@@ -285,7 +283,7 @@ Public Class clsINI
         ' A missing or non-numeric value leaves the return as the default Date.
         If IsNumeric(P_VAL) Then
             P_TIM = Val(P_VAL)
-            GetDateTime = Date.FromOADate(P_TIM / 86400.0!)
+            GetDateTime = Date.FromOADate(P_TIM / 86400.0)
         End If
     End Function
 
@@ -321,7 +319,7 @@ Public Class clsINI
         KeyNum = SepKey(KeyString, KeyGrp, KeyName)
         ' A key string with no dot is ignored and False is returned.
         If KeyNum > 0 Then
-            cret = SerchKey(KeyGrp, KeyName)
+            cret = SearchKey(KeyGrp, KeyName)
             If cret >= 0 Then
                 INI_DATA(cret).sValue = SRC
             Else
@@ -341,25 +339,25 @@ Public Class clsINI
                                ByVal num As Double) As Boolean
 
         ' Written with a "." decimal point in every culture, the form that Val reads back.
-        SetValue = SetString(KeyString, (num.ToString(Globalization.CultureInfo.InvariantCulture)))
+        SetValue = SetString(KeyString, num.ToString(Globalization.CultureInfo.InvariantCulture))
 
     End Function
     Public Function SetValue(ByVal KeyString As String, _
                                ByVal num As System.UInt64) As Boolean
 
-        SetValue = SetString(KeyString, (num.ToString))
+        SetValue = SetString(KeyString, num.ToString)
 
     End Function
     Public Function SetValue(ByVal KeyString As String, _
                                ByVal num As Integer) As Boolean
 
-        SetValue = SetString(KeyString, (num.ToString))
+        SetValue = SetString(KeyString, num.ToString)
 
     End Function
     Public Function SetValue(ByVal KeyString As String, _
                              ByVal num As Boolean) As Boolean
 
-        SetValue = SetString(KeyString, (num.ToString))
+        SetValue = SetString(KeyString, num.ToString)
     End Function
 
     Public Function SetDateTime(ByRef KeyString As String, _
@@ -371,7 +369,7 @@ Public Class clsINI
         ' Stored as whole seconds since the OLE Automation epoch: 1.5 days gives 129600, and Fix
         ' drops fractions of a second. Rounding to milliseconds first keeps float error in the
         ' product from dropping a whole second.
-        P_TIM = Math.Round(TIM.ToOADate * 86400.0!, 3)
+        P_TIM = Math.Round(TIM.ToOADate * 86400.0, 3)
         P_VAL = Fix(P_TIM).ToString
         SetDateTime = SetString(KeyString, P_VAL)
 
@@ -454,7 +452,7 @@ Public Class clsINI
         Dim CNT As Integer
 
         GetData = Nothing
-        CNT = SerchKey(GRP, KEY)
+        CNT = SearchKey(GRP, KEY)
         If CNT >= 0 Then
             GetData = INI_DATA(CNT).sValue
         End If
@@ -478,7 +476,7 @@ Public Class clsINI
         Return cnt
     End Function
 
-    Private Function SerchKey(ByRef GrpName As String, ByRef KeyName As String) As Integer
+    Private Function SearchKey(ByRef GrpName As String, ByRef KeyName As String) As Integer
         Dim CNT As Integer
         Dim RET As Integer
 
@@ -537,13 +535,13 @@ Public Class clsINI
     End Function
 
     Public Function RefreshData() As Boolean
-        Dim JonCnt As Integer
+        Dim SavedCnt As Integer
         Dim INI_FULL As String
 
         INI_FULL = INI_PATH & "\" & INI_FILE
-        JonCnt = SaveText(INI_FULL, INI_DATA)
+        SavedCnt = SaveText(INI_FULL, INI_DATA)
 
-        Return (JonCnt > 0)
+        Return (SavedCnt > 0)
 
     End Function
 
