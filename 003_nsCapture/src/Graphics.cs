@@ -134,7 +134,6 @@ namespace nsCapture
             xrc = new Rectangle(0, 0, BMP.Width, BMP.Height);
             xBMPD = BMP.LockBits(xrc, ImageLockMode.ReadWrite, PixelFormat.Format32bppArgb);
             xIP = xBMPD.Scan0;
-            x8a = new stARGB[xBMPD.Height, xBMPD.Width];
             x8a = ByteToARGB(SRC, BMP.Size);
             UnsafeCopy(x8a, xIP);
             BMP.UnlockBits(xBMPD);
@@ -204,13 +203,10 @@ namespace nsCapture
             BitmapData xBMPD;
             IntPtr xIP;
             stARGB[,] x8a;
-            int xw, xh;
 
             xrc = new Rectangle(0, 0, bmp.Width, bmp.Height);
             xBMPD = bmp.LockBits(xrc, ImageLockMode.ReadWrite, PixelFormat.Format32bppArgb);
             xIP = xBMPD.Scan0;
-            xw = bmp.Width;
-            xh = bmp.Height;
             x8a = new stARGB[bmp.Height, bmp.Width];
             UnsafeCopy(xIP, ref x8a);
             bmp.UnlockBits(xBMPD);
@@ -222,14 +218,11 @@ namespace nsCapture
             BitmapData xBMPD;
             IntPtr xIP;
             stARGB[,] x8a;
-            int xw, xh;
             byte[,] xb;
 
             xrc = new Rectangle(0, 0, bmp.Width, bmp.Height);
             xBMPD = bmp.LockBits(xrc, ImageLockMode.ReadWrite, PixelFormat.Format32bppArgb);
             xIP = xBMPD.Scan0;
-            xw = bmp.Width;
-            xh = bmp.Height;
             x8a = new stARGB[bmp.Height, bmp.Width];
             UnsafeCopy(xIP, ref x8a);
             bmp.UnlockBits(xBMPD);
@@ -351,7 +344,7 @@ namespace nsCapture
             }
             // Stretches the used range [xmi, xmx] onto 0..255. For 50..200, fp = 1.7, and 200 maps
             // to 150 * 1.7 = 255. A single level has no range, keeps factor 1 and is left unchanged.
-            float fp = (xmx > xmi) ? (float)255 / (float)(xmx - xmi) : 1;
+            float fp = (xmx > xmi) ? 255f / (xmx - xmi) : 1;
             float fp2 = fp * (xmx - xmi);
             // Shrinks fp if float rounding pushes the top of the range past 255.
             if (fp2 > 255)
@@ -411,7 +404,7 @@ namespace nsCapture
                 }
             }
             // A single level keeps factor 1, so the copy below returns it unchanged.
-            float fp = (xmx > xmi) ? (float)255 / (float)(xmx - xmi) : 1;
+            float fp = (xmx > xmi) ? 255f / (xmx - xmi) : 1;
             float fp2 = fp * (xmx - xmi);
             if (fp2 > 255)
             {
@@ -456,40 +449,38 @@ namespace nsCapture
             x8a = new stARGB[xBMPD.Height, xBMPD.Width];
             UnsafeCopy(xIP, ref x8a);
             // 差分比較
-            byte[,] xg = new byte[BMP.Height, BMP.Width];
+            byte[,] xg = GrayScaleB(x8a, BMP.Size);
             byte[,] xb = new byte[BMP.Height, BMP.Width];
-            xg = GrayScaleB(x8a, BMP.Size);
             // The first frame, or one of another size than the baseline, only becomes the baseline
             // and is returned unchanged.
             if (mGRY == null || mGRY.GetLength(0) != BMP.Height || mGRY.GetLength(1) != BMP.Width)
             {
-                mGRY = new byte[BMP.Height, BMP.Width];
                 mGRY = GrayScaleB(x8a, BMP.Size);
                 BMP.UnlockBits(xBMPD);
                 return (BMP);
             }
             // 比較絵作成
-            byte x2;
-            ulong x3 = 0;
+            byte xdiff;
+            ulong xcount = 0;
             for (int xh = 0; xh < BMP.Height; xh++)
             {
                 for (int xw = 0; xw < BMP.Width; xw++)
                 {
-                    x2 = (byte)Math.Abs((int)mGRY[xh, xw] - xg[xh, xw]);
+                    xdiff = (byte)Math.Abs(mGRY[xh, xw] - xg[xh, xw]);
                     xb[xh, xw] = 1;
                     // A pixel counts as changed when its gray difference reaches the low-cut
                     // threshold. With a threshold of 0, every pixel counts.
-                    if (x2 < mLCF)
+                    if (xdiff < mLCF)
                     {
                         xb[xh, xw] = 0;
                     }
-                    x3 += xb[xh, xw];
+                    xcount += xb[xh, xw];
                 }
             }
             // This frame's gray image becomes the baseline for the next call.
             UnsafeCopy(xg, mGRY);
             // Percentage 0..100. For example, 15360 changed pixels out of 640 x 480 gives 5.
-            mSUM = (float)x3 * 100 / (BMP.Width * BMP.Height);
+            mSUM = (float)xcount * 100 / (BMP.Width * BMP.Height);
             // The bitmap is overwritten with the change mask: changed pixels white, others black.
             x8a = BitToARGB(xb, BMP.Size);
             UnsafeCopy(x8a, xIP);
@@ -510,8 +501,8 @@ namespace nsCapture
             {
                 return;
             }
-            sp = (void*)SRC.ToPointer();
-            dp = (void*)DST.ToPointer();
+            sp = SRC.ToPointer();
+            dp = DST.ToPointer();
             MoveMemory(dp, sp, siz);
         }
 
