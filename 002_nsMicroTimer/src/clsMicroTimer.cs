@@ -58,7 +58,7 @@ namespace nsMicroTimer
             if (retVal != 0)
             {
                 // Freq Counts/Second, convert to Microseconds/Count
-                QPF = (double)PerfVal;
+                QPF = PerfVal;
                 // LSB is microseconds per count. For example, a frequency of 10,000,000 counts per
                 // second gives an LSB of 0.1 microseconds.
                 LSB = 1e6 / QPF;
@@ -120,7 +120,7 @@ namespace nsMicroTimer
         //       after the return point.
         private double CalcOverhead()
         {
-            double t1, t2;
+            double t1;
             double TOH;
             double TOL;
 
@@ -129,7 +129,7 @@ namespace nsMicroTimer
 
             // Sleeping for a second here puts the system resource use into
             // an identifiable state that the processor can anticipate. For a
-            // 50 million loop calculatuion, sleeping for a second will
+            // 50 million loop calculation, sleeping for a second will
             // conserve system resources prior to the calculation and will
             // keep the processor from going to another thread during the
             // calculation.
