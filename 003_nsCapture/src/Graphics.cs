@@ -455,7 +455,7 @@ namespace nsCapture
             // and is returned unchanged.
             if (mGRY == null || mGRY.GetLength(0) != BMP.Height || mGRY.GetLength(1) != BMP.Width)
             {
-                mGRY = GrayScaleB(x8a, BMP.Size);
+                mGRY = xg;
                 BMP.UnlockBits(xBMPD);
                 return (BMP);
             }
